@@ -1,0 +1,22 @@
+# Builds the program, its Windows DLL stand-ins (stubs/) and its tests, then runs the tests or
+# the program under Mono.
+NATIVE = $(CURDIR)/stubs/bin
+EXE = src/bin/Debug/net48/DalnoZoRadicalSimpsonsHitAndRunI.exe
+PACKAGES = $(shell dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
+MONO = env LD_LIBRARY_PATH=$(NATIVE) LD_PRELOAD=$(NATIVE)/libkernel32.so mono
+
+build:
+	mkdir -p $(NATIVE)
+	gcc -shared -fPIC -o $(NATIVE)/libkernel32.so stubs/kernel32.c -lpthread
+	gcc -shared -fPIC -o $(NATIVE)/libshell32.so stubs/shell32.c -l:libgdiplus.so.0
+	cp $(NATIVE)/libshell32.so $(NATIVE)/libUser32.so
+	dotnet build tests
+
+# The tests keep their registry settings in a home folder of their own.
+test: build
+	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll
+
+start: build
+	$(MONO) $(EXE)
+
+.PHONY: build test start

@@ -1,0 +1,5 @@
+Namespace Global.DalnoZo
+	Public Class ThemedRichTextBox
+		Inherits RichTextBox
+	End Class
+End Namespace
