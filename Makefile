@@ -3,7 +3,7 @@
 NATIVE = $(CURDIR)/stubs/bin
 EXE = src/bin/Debug/net48/DalnoZoRadicalSimpsonsHitAndRunI.exe
 PACKAGES = $(shell dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
-MONO = env LD_LIBRARY_PATH=$(NATIVE) LD_PRELOAD=$(NATIVE)/libkernel32.so mono
+MONO = LD_LIBRARY_PATH=$(NATIVE) LD_PRELOAD=$(NATIVE)/libkernel32.so mono
 
 build:
 	mkdir -p $(NATIVE)
@@ -17,6 +17,6 @@ test: build
 	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll
 
 start: build
-	$(MONO) $(EXE)
+	env $(MONO) $(EXE)
 
 .PHONY: build test start
