@@ -12,7 +12,8 @@ build:
 	cp $(NATIVE)/libshell32.so $(NATIVE)/libUser32.so
 	dotnet build tests
 
-# The tests keep their registry settings in a home folder of their own.
+# The tests keep their registry settings (Mono keeps them under ~/.mono) in a home folder of
+# their own.
 test: build
 	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll
 

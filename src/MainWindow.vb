@@ -391,6 +391,8 @@ Friend Class MainWindow
 		If (Force OrElse (Me.GameEXEPath Is Nothing OrElse Not Util.IsValidGameEXEPath(Me.GameEXEPath))) AndAlso Not Util.BrowseForGame(Me.GamePath, Me.GameEXEPath, Me) Then
 			Return False
 		Else
+			Me.SharedSettings.SetString(Nothing, "Game Path", Me.GamePath)
+			Me.SharedSettings.SetString(Nothing, "Game EXE Path", Me.GameEXEPath)
 			Me.OnGamePathChanged()
 			Return True
 		End If

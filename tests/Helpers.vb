@@ -25,6 +25,34 @@ Public Class Helpers
 		Next Task
 	End Sub
 
+	Public Shared Function CRC32(ByVal Bytes As Byte()) As UInteger
+		Dim CRC32Hash As New CRC32Hash
+		For Each Value As Byte In Bytes
+			CRC32Hash.AddChar(Value)
+		Next Value
+		Return CRC32Hash.GetHash()
+	End Function
+
+	''' <summary>
+	''' A profile as LoadInstallProfile reads it, from entries such as "Sub\a.txt:0000ABCD".
+	''' </summary>
+	Public Shared Function Profile(ParamArray Entries As String()) As Xml.XmlDocument
+		Dim XML As New Xml.XmlDocument
+		XML.LoadXml("<Files>" & String.Concat(Entries.Select(Function(Entry) String.Format("<File Path=""{0}"" CRC32=""{1}"" ModifiedDate=""1/01/2004 12:00:00 AM +00:00"" ReadOnly=""false"" Hidden=""false"" System=""false"" Size=""1"" />", Entry.Split(":"c)))) & "</Files>")
+		Return XML
+	End Function
+
+	''' <summary>
+	''' A game folder with two 8 MiB files, whose scan lasts a while.
+	''' </summary>
+	Public Shared Function NewLargeFolder() As String
+		Dim Folder As String = NewFolder()
+		For Index As Integer = 1 To 2
+			File.WriteAllBytes(Path.Combine(Folder, Index & ".bin"), New Byte(0 To 8 * 1024 * 1024 - 1) {})
+		Next Index
+		Return Folder
+	End Function
+
 	Public Class PackageEntry
 		Public Path As String
 		Public IsFolder As Boolean
