@@ -13,9 +13,9 @@ build:
 	dotnet build tests
 
 # The tests keep their registry settings (Mono keeps them under ~/.mono) in a home folder of
-# their own.
+# their own, and run in the runner's own AppDomain: Mono can hang unloading another one.
 test: build
-	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll
+	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll -noappdomain
 
 start: build
 	env $(MONO) $(EXE)

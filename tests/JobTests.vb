@@ -137,6 +137,21 @@ Public Class JobTests
 	End Sub
 
 	<Fact>
+	Public Sub ClosingTheWindowStopsEveryWorker()
+		Dim Window As New MainWindow
+		Window.Show()
+		Window.Tasks.Add(New MainWindow.CreateInstallProfileTask(Window))
+		Window.Start(New MainWindow.PhysicalInstallScanner(Window, Helpers.NewLargeFolder()))
+		Dim Scanner As MainWindow.InstallScanner = Window.InstallScanner2
+		' Paused, the workers wait and stay alive until something stops them.
+		Window.Button3.PerformClick()
+		Assert.True(Scanner.AreWorkerThreadsRunning)
+		Window.Close()
+		Assert.True(Window.IsDisposed)
+		Assert.False(Scanner.AreWorkerThreadsRunning)
+	End Sub
+
+	<Fact>
 	Public Sub BrowsedGameIsRememberedAtTheNextStart()
 		' The test command gives the tests a home folder, and so registry settings, of their own.
 		Dim GameEXEPath As String = Path.Combine(Helpers.NewFolder(), "Game.exe")
