@@ -13,9 +13,11 @@ build:
 	dotnet build tests
 
 # The tests keep their registry settings (Mono keeps them under ~/.mono) in a home folder of
-# their own, and run in the runner's own AppDomain: Mono can hang unloading another one.
+# their own, and run in the runner's own AppDomain: Mono can hang unloading another one. The X
+# server runs with -noreset: Windows Forms connects to it twice, and a connection made while it
+# resets after its last client has left fails.
 test: build
-	xvfb-run -a env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll -noappdomain
+	xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" env HOME=$$(mktemp -d) $(MONO) $(PACKAGES)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/InstallVerifier.Tests.dll -noappdomain
 
 start: build
 	env $(MONO) $(EXE)
