@@ -73,10 +73,10 @@ Friend Class MainWindow
 			' lock keeps the 64-bit value from being read half-updated on a 32-bit runtime.
 			SyncLock Me.InstallScanner2.ProcessedSizeLock
 				' ProgressBar1.Maximum is Integer.MaxValue, so progress is scaled to that range.
-				' Example: 1 GiB done of 4 GiB gives 1073741824 * 2147483647 \ 4294967296 =
-				' 536870911, a quarter of the bar. A TotalSize of 0 shows an empty bar instead of
-				' dividing by zero.
-				Me.ProgressBar1.Value = If(Me.InstallScanner2.TotalSize = 0, 0, CInt(Me.InstallScanner2.ProcessedSize * 2147483647L \ Me.InstallScanner2.TotalSize))
+				' Example: 1 GiB done of 4 GiB gives 0.25 * 2147483647, rounded to 536870912, a
+				' quarter of the bar. The share is taken first, so no product overflows past 4 GiB.
+				' A TotalSize of 0 shows an empty bar instead of dividing by zero.
+				Me.ProgressBar1.Value = If(Me.InstallScanner2.TotalSize = 0, 0, CInt(Me.InstallScanner2.ProcessedSize / Me.InstallScanner2.TotalSize * 2147483647))
 			End SyncLock
 			' The run is over once no worker thread is alive. The last batch goes to the tasks
 			' before OnCompleted, so every file reaches Task.OnFilesCompleted before any
@@ -286,9 +286,9 @@ Friend Class MainWindow
 						ClearOutput()
 						ListBox1.Items.Clear()
 						Output("XML path: " & OpenFileDialog.FileName)
-						Tasks.Add(New VerifyInstallTask(Me))
 						Dim XML As New XmlDocument
 						XML.Load(OpenFileDialog.FileName)
+						Tasks.Add(New VerifyInstallTask(Me))
 						Start(New ProfileInstallScanner(Me, XML))
 					End If
 				End Using
@@ -411,7 +411,7 @@ Friend Class MainWindow
 			' ModifiedDate, ReadOnly, Hidden, System and Size are required, and an absent one
 			' throws. SHA256, MD5 and CreatedDate may be absent. Dates use the en-AU culture the
 			' profile writer uses.
-			Callback.Invoke("GamePath/" & FileNode.Attributes("Path").Value.Replace("\"c, "/"c), New InstallScanner.VirtualFile(UInteger.Parse(FileNode.Attributes("CRC32").Value, Globalization.NumberStyles.HexNumber), If(FileNode.Attributes("SHA256") Is Nothing, Nothing, DalnoZo.Util.ParseHash(FileNode.Attributes("SHA256").Value)), If(FileNode.Attributes("MD5") Is Nothing, Nothing, DalnoZo.Util.ParseHash(FileNode.Attributes("MD5").Value)), DateTime.Parse(FileNode.Attributes("ModifiedDate").Value, Globalization.CultureInfo.CreateSpecificCulture("en-AU")), If(FileNode.Attributes("CreatedDate") Is Nothing, Nothing, DateTime.Parse(FileNode.Attributes("CreatedDate").Value, Globalization.CultureInfo.CreateSpecificCulture("en-AU"))), Boolean.Parse(FileNode.Attributes("ReadOnly").Value), Boolean.Parse(FileNode.Attributes("Hidden").Value), Boolean.Parse(FileNode.Attributes("System").Value), Long.Parse(FileNode.Attributes("Size").Value)))
+			Callback.Invoke("GamePath/" & FileNode.Attributes("Path").Value.Replace("\"c, "/"c), New InstallScanner.VirtualFile(UInteger.Parse(FileNode.Attributes("CRC32").Value, Globalization.NumberStyles.HexNumber), If(FileNode.Attributes("SHA256") Is Nothing, Nothing, DalnoZo.Util.ParseHash(FileNode.Attributes("SHA256").Value)), If(FileNode.Attributes("MD5") Is Nothing, Nothing, DalnoZo.Util.ParseHash(FileNode.Attributes("MD5").Value)), DateTime.Parse(FileNode.Attributes("ModifiedDate").Value, Globalization.CultureInfo.CreateSpecificCulture("en-AU")), If(FileNode.Attributes("CreatedDate") Is Nothing, New Nullable(Of DateTime), DateTime.Parse(FileNode.Attributes("CreatedDate").Value, Globalization.CultureInfo.CreateSpecificCulture("en-AU"))), Boolean.Parse(FileNode.Attributes("ReadOnly").Value), Boolean.Parse(FileNode.Attributes("Hidden").Value), Boolean.Parse(FileNode.Attributes("System").Value), Long.Parse(FileNode.Attributes("Size").Value)))
 		Next FileNode
 	End Sub
 	''' <summary>

@@ -5,11 +5,11 @@ Class ProgressListBox
     Public Const ProgressBarHeight As Integer = 13
     Public Const IconWidth As Integer = 24
 
-    Public StringFormat As New StringFormat
+    Public StringFormat As StringFormat
     Public Class Item
         Public Text As String
-        Public ProgressValue As Integer
-        Public ProgressMaximum As Integer
+        Public ProgressValue As Long
+        Public ProgressMaximum As Long
         Public Icon As Bitmap
         Public Tag As Object
         Public OnDraw As Action(Of Item)
@@ -43,7 +43,7 @@ Class ProgressListBox
             Using BorderPen As New Pen(e.ForeColor)
                 With e.Graphics
                     .DrawString(Items.Item(e.Index).ToString, e.Font, FontBrush, New Rectangle(e.Bounds.X + IconWidth, e.Bounds.Y, e.Bounds.Width - IconWidth, TextHeight), Me.StringFormat)
-                    ' The Integer converts to a Boolean, so any nonzero maximum draws a bar and
+                    ' The Long converts to a Boolean, so any nonzero maximum draws a bar and
                     ' zero skips it, which also keeps the division below from dividing by zero.
                     If CType(Items.Item(e.Index), Item).ProgressMaximum Then
                         Dim ProgressBarRectangle As Rectangle = GetProgressBarRectangle(e.Bounds)

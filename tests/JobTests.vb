@@ -114,6 +114,35 @@ Public Class JobTests
 	End Sub
 
 	<Fact>
+	Public Sub ScanPastFourGibibytesShowsItsProgress()
+		Dim GamePath As String = Helpers.NewFolder()
+		Using Stream As New FileStream(Path.Combine(GamePath, "Large.bin"), FileMode.CreateNew)
+			Stream.SetLength(5L << 30)
+		End Using
+		Using Window As New MainWindow
+			Window.Show()
+			Window.Tasks.Add(New MainWindow.CreateInstallProfileTask(Window))
+			' Paused from the outset, the worker takes the file and reads none of it.
+			Dim Scanner As New MainWindow.PhysicalInstallScanner(Window, GamePath)
+			Scanner.NotPaused.Reset()
+			Window.Start(Scanner)
+			Try
+				Do Until Scanner.ProcessingFiles.Count = 1
+					Thread.Sleep(1)
+				Loop
+				' The scan stands as if 4.5 GiB of its 5 GiB had been read.
+				Scanner.ProcessedSize = 9L << 29
+				Window.OnProcess()
+				' Nine tenths of Integer.MaxValue.
+				Assert.Equal(1932735282, Window.ProgressBar1.Value)
+				Assert.Equal(5L << 30, DirectCast(Window.ListBox1.Items(0), ProgressListBox.Item).ProgressMaximum)
+			Finally
+				Window.Button1.PerformClick()
+			End Try
+		End Using
+	End Sub
+
+	<Fact>
 	Public Sub CancelStopsEveryWorkerAndReadiesTheWindow()
 		Dim GamePath As String = Helpers.NewLargeFolder()
 		Using Window As New MainWindow
