@@ -13,7 +13,7 @@ Friend Class MainWindow
 	Public Tasks As New List(Of Task)
 	Public Archive As LSPArchive
 
-	Public WithEvents InstallScanner2 As InstallScanner = Nothing
+	Public WithEvents Scanner As InstallScanner = Nothing
 	Public StartTime As New TimePeriod
 	Public PauseTime As New TimePeriod
 	Public TimePaused As Double
@@ -22,14 +22,14 @@ Friend Class MainWindow
 		Dim CompletedFiles As InstallScanner.KnownFile()
 		' Take the completed files and clear the queue under one lock, then release it before any
 		' UI work, so workers are held only briefly.
-		SyncLock Me.InstallScanner2.CompletedFiles
-			CompletedFiles = Me.InstallScanner2.CompletedFiles.ToArray
-			Me.InstallScanner2.CompletedFiles.Clear()
+		SyncLock Me.Scanner.CompletedFiles
+			CompletedFiles = Me.Scanner.CompletedFiles.ToArray
+			Me.Scanner.CompletedFiles.Clear()
 		End SyncLock
-		SyncLock Me.InstallScanner2.ProcessingFiles
-			If Me.InstallScanner2.ProcessingFiles.Count > 0 Then
+		SyncLock Me.Scanner.ProcessingFiles
+			If Me.Scanner.ProcessingFiles.Count > 0 Then
 				Dim OverallRegion As Region = Nothing
-				For Each ProcessingFile As InstallScanner.KnownFile In Me.InstallScanner2.ProcessingFiles
+				For Each ProcessingFile As InstallScanner.KnownFile In Me.Scanner.ProcessingFiles
 					Dim FileRegion As Rectangle
 					' A ProgressMaximum of 0 marks an item not yet visited, since only files of
 					' nonzero size get list items. On that first visit the whole bar, one pixel
@@ -68,20 +68,20 @@ Friend Class MainWindow
 		End If
 	End Sub
 	Public Sub OnProcess()
-		If Not Me.InstallScanner2 Is Nothing Then
+		If Not Me.Scanner Is Nothing Then
 			' Worker threads write ProcessedSize as a Long under this lock. Reading under the same
 			' lock keeps the 64-bit value from being read half-updated on a 32-bit runtime.
-			SyncLock Me.InstallScanner2.ProcessedSizeLock
+			SyncLock Me.Scanner.ProcessedSizeLock
 				' ProgressBar1.Maximum is Integer.MaxValue, so progress is scaled to that range.
 				' Example: 1 GiB done of 4 GiB gives 0.25 * 2147483647, rounded to 536870912, a
 				' quarter of the bar. The share is taken first, so no product overflows past 4 GiB.
 				' A TotalSize of 0 shows an empty bar instead of dividing by zero.
-				Me.ProgressBar1.Value = If(Me.InstallScanner2.TotalSize = 0, 0, CInt(Me.InstallScanner2.ProcessedSize / Me.InstallScanner2.TotalSize * 2147483647))
+				Me.ProgressBar1.Value = If(Me.Scanner.TotalSize = 0, 0, CInt(Me.Scanner.ProcessedSize / Me.Scanner.TotalSize * 2147483647))
 			End SyncLock
 			' The run is over once no worker thread is alive. The last batch goes to the tasks
 			' before OnCompleted, so every file reaches Task.OnFilesCompleted before any
 			' Task.OnCompleted runs.
-			If Me.InstallScanner2.AreWorkerThreadsRunning Then
+			If Me.Scanner.AreWorkerThreadsRunning Then
 				ProcessCompletedFiles()
 			Else
 				ProcessCompletedFiles()
@@ -108,7 +108,7 @@ Friend Class MainWindow
 		Me.Tasks.Clear()
 		' Once this is Nothing, OnProcess stops polling and Button1 starts a new run instead of
 		' cancelling.
-		Me.InstallScanner2 = Nothing
+		Me.Scanner = Nothing
 	End Sub
 	Public Sub OnCompleted()
 		' The scan cannot complete while paused, because workers block on NotPaused, so TimePaused
@@ -213,12 +213,12 @@ Friend Class MainWindow
 	End Function
 	Public Sub ListFiles()
 		Me.ListBox1.BeginUpdate()
-		For Each KnownFile As InstallScanner.KnownFile In Me.InstallScanner2.SortedFiles
+		For Each KnownFile As InstallScanner.KnownFile In Me.Scanner.SortedFiles
 			' The icon is loaded lazily through this callback and only for files on disk. The cast
 			' holds because only PhysicalInstallScanner creates PhysicalFile.
 			KnownFile.Tag = New ProgressListBox.Item(Me.FormatPath(KnownFile.Path), 0, 0, Nothing, KnownFile, Sub(Item As ProgressListBox.Item)
 																												   If Item.Icon Is Nothing AndAlso GetType(PhysicalInstallScanner.PhysicalFile).IsAssignableFrom(KnownFile.FoundFile.File.GetType) Then
-																													   Item.Icon = MainWindow.GetLargeBitmap(DirectCast(Me.InstallScanner2, PhysicalInstallScanner).FileSystem.GetPhysicalPath(KnownFile.Path, False, False))
+																													   Item.Icon = MainWindow.GetLargeBitmap(DirectCast(Me.Scanner, PhysicalInstallScanner).FileSystem.GetPhysicalPath(KnownFile.Path, False, False))
 																												   End If
 																											   End Sub)
 			Me.ListBox1.Items.Add(KnownFile.Tag)
@@ -234,7 +234,7 @@ Friend Class MainWindow
 		Me.ProgressBar1.Value = 0
 		Me.TimePaused = 0
 		Me.Archive = New LSPArchive(5, False, False, 0, 512, LSPArchive.NameFormats.None)
-		Me.InstallScanner2 = InstallScanner
+		Me.Scanner = InstallScanner
 		' Tasks initialise before the scanner. VerifyInstallTask merges the reference profiles
 		' into KnownFiles here, and InstallScanner.Initialise then queues every profile-only path
 		' as completed. With the steps reversed, those paths would never be queued and missing
@@ -243,16 +243,16 @@ Friend Class MainWindow
 			Task.Initialise()
 		Next Task
 		Me.StartTime.Start()
-		Me.InstallScanner2.Initialise()
+		Me.Scanner.Initialise()
 		ListFiles()
 		Me.SplitContainer1.Panel1Collapsed = False
 		Me.ProgressBar1.Maximum = Integer.MaxValue
-		Me.InstallScanner2.StartWorkerThreads()
+		Me.Scanner.StartWorkerThreads()
 	End Sub
 	Public Sub Cancel()
-		' Threads are stopped before OnEnded2 clears InstallScanner2. No task's OnCompleted runs,
+		' Threads are stopped before OnEnded2 clears Scanner. No task's OnCompleted runs,
 		' so nothing is saved for a cancelled run.
-		Me.InstallScanner2.StopWorkerThreads()
+		Me.Scanner.StopWorkerThreads()
 		Output("Cancelled by user")
 		FlushOutput()
 		OnEnded()
@@ -260,7 +260,7 @@ Friend Class MainWindow
 	End Sub
 
 	Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-		If Not Me.InstallScanner2 Is Nothing Then
+		If Not Me.Scanner Is Nothing Then
 			Cancel()
 			Exit Sub
 		Else
@@ -296,10 +296,10 @@ Friend Class MainWindow
 		End If
 	End Sub
 	Private Sub MainWindow_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
-		If Not Me.InstallScanner2 Is Nothing Then
+		If Not Me.Scanner Is Nothing Then
 			' New threads are foreground threads by default and would keep the process alive,
 			' hashing, after the window closes.
-			Me.InstallScanner2.StopWorkerThreads()
+			Me.Scanner.StopWorkerThreads()
 		End If
 	End Sub
 	Public OutputBuffer As String = ""
@@ -362,15 +362,15 @@ Friend Class MainWindow
 	End Sub
 	Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
 		' WaitOne(0) reads the event without blocking; signalled means the scan is running.
-		If Me.InstallScanner2.NotPaused.WaitOne(0) Then
+		If Me.Scanner.NotPaused.WaitOne(0) Then
 			Me.Button3.Text = "Resume"
-			Me.InstallScanner2.NotPaused.Reset()
+			Me.Scanner.NotPaused.Reset()
 			Me.PauseTime.Start()
 			Output("Paused by user")
 			FlushOutput()
 		Else
 			Me.Button3.Text = "Pause"
-			Me.InstallScanner2.NotPaused.Set()
+			Me.Scanner.NotPaused.Set()
 			Dim PauseDuration As Double = Me.PauseTime.GetDuration(False)
 			Me.TimePaused += PauseDuration
 			Output("Unpaused by user after " & (PauseDuration * 1000) & " ms")
@@ -964,19 +964,19 @@ Friend Class MainWindow
 			TimePeriod.Start()
 			Dim FullInstall As New XmlDocument
 			FullInstall.LoadXml(My.Resources.FullInstall)
-			Me.MainWindow.InstallScanner2.LoadXML(FullInstall, InstallType.FullInstall, Me.CRC32s)
+			Me.MainWindow.Scanner.LoadXML(FullInstall, InstallType.FullInstall, Me.CRC32s)
 			Dim MinimumInstall As New XmlDocument
 			MinimumInstall.LoadXml(My.Resources.MinimumInstall)
-			Me.MainWindow.InstallScanner2.LoadXML(MinimumInstall, InstallType.MinimumInstall, Me.CRC32s)
+			Me.MainWindow.Scanner.LoadXML(MinimumInstall, InstallType.MinimumInstall, Me.CRC32s)
 			Dim Demo As New XmlDocument
 			Demo.LoadXml(My.Resources.Demo)
-			Me.MainWindow.InstallScanner2.LoadXML(Demo, InstallType.Demo, Me.CRC32s)
+			Me.MainWindow.Scanner.LoadXML(Demo, InstallType.Demo, Me.CRC32s)
 			Dim BestSellerSeriesFullInstall As New XmlDocument
 			BestSellerSeriesFullInstall.LoadXml(My.Resources.BestSellerSeriesFullInstall)
-			Me.MainWindow.InstallScanner2.LoadXML(BestSellerSeriesFullInstall, InstallType.BestSellerSeriesFullInstall, Me.CRC32s)
+			Me.MainWindow.Scanner.LoadXML(BestSellerSeriesFullInstall, InstallType.BestSellerSeriesFullInstall, Me.CRC32s)
 			Dim BestSellerSeriesMinimumInstall As New XmlDocument()
 			BestSellerSeriesMinimumInstall.LoadXml(My.Resources.BestSellerSeriesMinimumInstall)
-			Me.MainWindow.InstallScanner2.LoadXML(BestSellerSeriesMinimumInstall, InstallType.BestSellerSeriesMinimumInstall, Me.CRC32s)
+			Me.MainWindow.Scanner.LoadXML(BestSellerSeriesMinimumInstall, InstallType.BestSellerSeriesMinimumInstall, Me.CRC32s)
 			Me.MainWindow.Output("Loaded install profiles in " & (TimePeriod.GetDuration(False) * 1000) & " ms")
 			Dim ExecutablesListXML As New XmlDocument
 			ExecutablesListXML.LoadXml(My.Resources.Executables)

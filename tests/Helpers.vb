@@ -15,7 +15,7 @@ Public Class Helpers
 	''' then completes each task as MainWindow.OnCompleted does, without its save dialog.
 	''' </summary>
 	Friend Shared Sub Complete(ByVal Window As MainWindow)
-		Do While Window.InstallScanner2.AreWorkerThreadsRunning
+		Do While Window.Scanner.AreWorkerThreadsRunning
 			Window.ProcessCompletedFiles()
 			Thread.Sleep(1)
 		Loop

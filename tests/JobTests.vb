@@ -99,16 +99,16 @@ Public Class JobTests
 			Assert.Equal("Resume", Window.Button3.Text)
 			' A worker may finish the 1 MiB block it was reading when paused, and nothing more.
 			Thread.Sleep(500)
-			Dim ProcessedSize As Long = Window.InstallScanner2.ProcessedSize
+			Dim ProcessedSize As Long = Window.Scanner.ProcessedSize
 			Thread.Sleep(500)
-			Assert.Equal(ProcessedSize, Window.InstallScanner2.ProcessedSize)
-			Assert.True(ProcessedSize < Window.InstallScanner2.TotalSize)
-			Assert.True(Window.InstallScanner2.AreWorkerThreadsRunning)
+			Assert.Equal(ProcessedSize, Window.Scanner.ProcessedSize)
+			Assert.True(ProcessedSize < Window.Scanner.TotalSize)
+			Assert.True(Window.Scanner.AreWorkerThreadsRunning)
 			Window.Button3.PerformClick()
 			Assert.Equal("Pause", Window.Button3.Text)
 			Assert.True(Window.TimePaused >= 1)
 			Helpers.Complete(Window)
-			Assert.Equal(Window.InstallScanner2.TotalSize, Window.InstallScanner2.ProcessedSize)
+			Assert.Equal(Window.Scanner.TotalSize, Window.Scanner.ProcessedSize)
 			Assert.Contains("Paused by user" & vbLf & "Unpaused by user after ", Window.RichTextBox2.Text)
 		End Using
 	End Sub
@@ -149,11 +149,11 @@ Public Class JobTests
 			Window.Show()
 			Window.Tasks.Add(New MainWindow.CreateInstallProfileTask(Window))
 			Window.Start(New MainWindow.PhysicalInstallScanner(Window, GamePath))
-			Dim Scanner As MainWindow.InstallScanner = Window.InstallScanner2
+			Dim Scanner As MainWindow.InstallScanner = Window.Scanner
 			Assert.Equal("Cancel", Window.Button1.Text)
 			Window.Button1.PerformClick()
 			Assert.False(Scanner.AreWorkerThreadsRunning)
-			Assert.Null(Window.InstallScanner2)
+			Assert.Null(Window.Scanner)
 			Assert.Empty(Window.Tasks)
 			Assert.Equal("Start", Window.Button1.Text)
 			Assert.True(Window.SplitContainer1.Panel1Collapsed)
@@ -161,7 +161,7 @@ Public Class JobTests
 			Window.Tasks.Add(New MainWindow.CreateInstallProfileTask(Window))
 			Window.Start(New MainWindow.PhysicalInstallScanner(Window, GamePath))
 			Helpers.Complete(Window)
-			Assert.Equal(Window.InstallScanner2.TotalSize, Window.InstallScanner2.ProcessedSize)
+			Assert.Equal(Window.Scanner.TotalSize, Window.Scanner.ProcessedSize)
 		End Using
 	End Sub
 
@@ -171,7 +171,7 @@ Public Class JobTests
 		Window.Show()
 		Window.Tasks.Add(New MainWindow.CreateInstallProfileTask(Window))
 		Window.Start(New MainWindow.PhysicalInstallScanner(Window, Helpers.NewLargeFolder()))
-		Dim Scanner As MainWindow.InstallScanner = Window.InstallScanner2
+		Dim Scanner As MainWindow.InstallScanner = Window.Scanner
 		' Paused, the workers wait and stay alive until something stops them.
 		Window.Button3.PerformClick()
 		Assert.True(Scanner.AreWorkerThreadsRunning)
