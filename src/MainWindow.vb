@@ -97,7 +97,7 @@ Friend Class MainWindow
 		Me.Button3.Enabled = False
 		Me.SplitContainer1.Panel1Collapsed = True
 	End Sub
-	Public Sub OnEnded2()
+	Public Sub DisposeRun()
 		Me.Archive.Dispose()
 		Me.Archive = Nothing
 		For Each Task As Task In Me.Tasks
@@ -118,7 +118,7 @@ Friend Class MainWindow
 		For Each Task As Task In Me.Tasks
 			Task.OnCompleted()
 		Next Task
-		' The window is reset before the save dialog opens. OnEnded2 waits until after saving
+		' The window is reset before the save dialog opens. DisposeRun waits until after saving
 		' because it disposes the archive and the tasks whose streams the entries read.
 		OnEnded()
 		' When the archive holds a single file entry, that file is saved gzipped on its own
@@ -167,7 +167,7 @@ Friend Class MainWindow
 				End If
 			End Using
 		End If
-		OnEnded2()
+		DisposeRun()
 	End Sub
 
 	Public Function FormatPath(ByVal Path As String) As String
@@ -250,13 +250,13 @@ Friend Class MainWindow
 		Me.Scanner.StartWorkerThreads()
 	End Sub
 	Public Sub Cancel()
-		' Threads are stopped before OnEnded2 clears Scanner. No task's OnCompleted runs,
+		' Threads are stopped before DisposeRun clears Scanner. No task's OnCompleted runs,
 		' so nothing is saved for a cancelled run.
 		Me.Scanner.StopWorkerThreads()
 		Output("Cancelled by user")
 		FlushOutput()
 		OnEnded()
-		OnEnded2()
+		DisposeRun()
 	End Sub
 
 	Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
@@ -459,51 +459,51 @@ Friend Class MainWindow
 	Public Class InstallScanner
 		Public Class VirtualFile
 			Inherits File
-			Public ModifiedDate2 As Nullable(Of DateTime)
-			Public CreatedDate2 As Nullable(Of DateTime)
-			Public ReadOnly2 As Boolean
-			Public Hidden2 As Boolean
-			Public System2 As Boolean
-			Public Size2 As Long
+			Public ModifiedDateValue As Nullable(Of DateTime)
+			Public CreatedDateValue As Nullable(Of DateTime)
+			Public ReadOnlyValue As Boolean
+			Public HiddenValue As Boolean
+			Public SystemValue As Boolean
+			Public SizeValue As Long
 			Public Sub New(ByVal CRC32 As UInteger, ByVal SHA256 As Byte(), ByVal MD5 As Byte(), ByVal ModifiedDate As Nullable(Of DateTime), ByVal CreatedDate As Nullable(Of DateTime), ByVal [ReadOnly] As Boolean, ByVal Hidden As Boolean, ByVal System As Boolean, ByVal Size As Long)
 				Me.CRC32 = CRC32
 				Me.SHA256 = SHA256
 				Me.MD5 = MD5
-				Me.ModifiedDate2 = ModifiedDate
-				Me.CreatedDate2 = CreatedDate
-				Me.ReadOnly2 = [ReadOnly]
-				Me.Hidden2 = Hidden
-				Me.System2 = System
-				Me.Size2 = Size
+				Me.ModifiedDateValue = ModifiedDate
+				Me.CreatedDateValue = CreatedDate
+				Me.ReadOnlyValue = [ReadOnly]
+				Me.HiddenValue = Hidden
+				Me.SystemValue = System
+				Me.SizeValue = Size
 			End Sub
 			Public Overrides ReadOnly Property CreatedDate As Nullable(Of Date)
 				Get
-					Return Me.CreatedDate2
+					Return Me.CreatedDateValue
 				End Get
 			End Property
 			Public Overrides ReadOnly Property Hidden As Boolean
 				Get
-					Return Me.Hidden2
+					Return Me.HiddenValue
 				End Get
 			End Property
 			Public Overrides ReadOnly Property Size As Long
 				Get
-					Return Me.Size2
+					Return Me.SizeValue
 				End Get
 			End Property
 			Public Overrides ReadOnly Property ModifiedDate As Nullable(Of Date)
 				Get
-					Return Me.ModifiedDate2
+					Return Me.ModifiedDateValue
 				End Get
 			End Property
 			Public Overrides ReadOnly Property [ReadOnly] As Boolean
 				Get
-					Return Me.ReadOnly2
+					Return Me.ReadOnlyValue
 				End Get
 			End Property
 			Public Overrides ReadOnly Property System As Boolean
 				Get
-					Return Me.System2
+					Return Me.SystemValue
 				End Get
 			End Property
 		End Class
@@ -817,7 +817,7 @@ Friend Class MainWindow
 			End Sub
 		End Class
 		Public FileSystem As FileSystem
-		Public Sub FoundFile2(ByVal Path As String)
+		Public Sub AddFoundFile(ByVal Path As String)
 			Dim RealPath As String = Me.FileSystem.GetPhysicalPath(Path, False, False)
 			Dim FileInfo As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(RealPath)
 			Dim KnownFile As KnownFile = Nothing
@@ -835,7 +835,7 @@ Friend Class MainWindow
 				If Me.FileSystem.Exists(Path & "/" & Entry, False, True, False, False) Then
 					Me.FoundDirectory(Path & "/" & Entry)
 				Else
-					Me.FoundFile2(Path & "/" & Entry)
+					Me.AddFoundFile(Path & "/" & Entry)
 				End If
 			Next Entry
 		End Sub
