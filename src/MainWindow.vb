@@ -138,12 +138,12 @@ Friend Class MainWindow
 							FileStream.CopyTo(MemoryStream, 4096)
 						End Using
 						MemoryStream.Seek(0, SeekOrigin.Begin)
-						Using GZStream As New FileStream(SaveFileDialog.FileName, FileMode.Create, FileAccess.Write, FileShare.None)
+						Using FileStream As New FileStream(SaveFileDialog.FileName, FileMode.Create, FileAccess.Write, FileShare.None)
 							' GZipStream writes its trailer when disposed. Nesting it inside the
 							' FileStream's Using disposes it first, so the trailer reaches the
 							' file before the file is closed.
-							Using DeflateStream As New GZipStream(GZStream, CompressionMode.Compress)
-								MemoryStream.CopyTo(DeflateStream, 4096)
+							Using GZipStream As New GZipStream(FileStream, CompressionMode.Compress)
+								MemoryStream.CopyTo(GZipStream, 4096)
 							End Using
 						End Using
 					End Using
@@ -158,9 +158,9 @@ Friend Class MainWindow
 					Using MemoryStream As New MemoryStream
 						Me.Archive.Save(MemoryStream)
 						MemoryStream.Seek(0, SeekOrigin.Begin)
-						Using GZStream As New FileStream(SaveFileDialog.FileName, FileMode.Create, FileAccess.Write, FileShare.None)
-							Using DeflateStream As New GZipStream(GZStream, CompressionMode.Compress)
-								MemoryStream.CopyTo(DeflateStream, 4096)
+						Using FileStream As New FileStream(SaveFileDialog.FileName, FileMode.Create, FileAccess.Write, FileShare.None)
+							Using GZipStream As New GZipStream(FileStream, CompressionMode.Compress)
+								MemoryStream.CopyTo(GZipStream, 4096)
 							End Using
 						End Using
 					End Using
