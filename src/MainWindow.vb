@@ -621,11 +621,9 @@ Friend Class MainWindow
 			Next Index
 			Me.TotalSize = 0
 			Me.ProcessedSize = 0
-			Dim Count As Integer = 0
 			For Each KnownFile As KnownFile In Me.SortedFiles
 				Me.Files.Enqueue(KnownFile)
 				Me.TotalSize += KnownFile.FoundFile.File.Size
-				Count += 1
 			Next KnownFile
 		End Sub
 		Public Sub StartWorkerThreads()
@@ -777,7 +775,7 @@ Friend Class MainWindow
 						If Background Then
 							Me.KnownFile.InstallScanner.NotPaused.WaitOne()
 						End If
-						Dim Read As Long = Stream.Read(Buffer, 0, Buffer.Length)
+						Dim Read As Integer = Stream.Read(Buffer, 0, Buffer.Length)
 						' A read of 0 bytes marks the end of the stream, and both hashes are
 						' finalised with an empty block. Example: a 2.5 MiB file takes three data
 						' reads (1 MiB, 1 MiB, 0.5 MiB) and a fourth that returns 0.
@@ -787,10 +785,10 @@ Friend Class MainWindow
 							Exit Do
 						Else
 							For Index As Integer = 0 To Read - 1
-								CRC32Hash.AddChar(CUInt(Buffer(Index)))
+								CRC32Hash.AddChar(Buffer(Index))
 							Next Index
-							SHA256.TransformBlock(Buffer, 0, CInt(Read), Buffer, 0)
-							MD5.TransformBlock(Buffer, 0, CInt(Read), Buffer, 0)
+							SHA256.TransformBlock(Buffer, 0, Read, Buffer, 0)
+							MD5.TransformBlock(Buffer, 0, Read, Buffer, 0)
 							' The scanner total drives ProgressBar1 and the per-file total drives
 							' the file's list item. Each has its own lock because the UI thread
 							' reads each one separately.
@@ -1046,7 +1044,7 @@ Friend Class MainWindow
 					' "Demo file" is logged whenever the path has no full-install entry, even when
 					' only the Best Seller Series full profile lists it.
 					If File.FullInstallFile Is Nothing Then
-						Me.MainWindow.Output("Demo file: " & Me.MainWindow.FormatPath(File.Path) & "")
+						Me.MainWindow.Output("Demo file: " & Me.MainWindow.FormatPath(File.Path))
 					End If
 					' Checksums are tried against full install, then Best Seller Series, then
 					' demo. A match against full install logs nothing.

@@ -52,7 +52,7 @@ Class ProgressListBox
                         ' Multiplying as Long keeps width times value from overflowing Int32
                         ' before the integer division. For example, a width of 160, a value of 30
                         ' and a maximum of 120 give 160 * 30 \ 120 = 40 pixels.
-                        .FillRectangle(FontBrush, ProgressBarValueRectangle.X, ProgressBarValueRectangle.Y, CInt(CLng(ProgressBarValueRectangle.Width) * CLng(CType(Items.Item(e.Index), Item).ProgressValue) \ CType(Items.Item(e.Index), Item).ProgressMaximum), ProgressBarValueRectangle.Height)
+                        .FillRectangle(FontBrush, ProgressBarValueRectangle.X, ProgressBarValueRectangle.Y, CInt(ProgressBarValueRectangle.Width * CType(Items.Item(e.Index), Item).ProgressValue \ CType(Items.Item(e.Index), Item).ProgressMaximum), ProgressBarValueRectangle.Height)
                     End If
                     If CType(Items.Item(e.Index), Item).Icon IsNot Nothing Then .DrawImage(CType(Items.Item(e.Index), Item).Icon, New Rectangle(e.Bounds.X, e.Bounds.Y, IconWidth, IconWidth))
                 End With
