@@ -76,7 +76,7 @@ Friend Class MainWindow
 				' Example: 1 GiB done of 4 GiB gives 0.25 * 2147483647, rounded to 536870912, a
 				' quarter of the bar. The share is taken first, so no product overflows past 4 GiB.
 				' A TotalSize of 0 shows an empty bar instead of dividing by zero.
-				Me.ProgressBar1.Value = If(Me.Scanner.TotalSize = 0, 0, CInt(Me.Scanner.ProcessedSize / Me.Scanner.TotalSize * 2147483647))
+				Me.ProgressBar1.Value = If(Me.Scanner.TotalSize = 0, 0, CInt(Me.Scanner.ProcessedSize / Me.Scanner.TotalSize * Integer.MaxValue))
 			End SyncLock
 			' The run is over once no worker thread is alive. The last batch goes to the tasks
 			' before OnCompleted, so every file reaches Task.OnFilesCompleted before any
@@ -985,9 +985,8 @@ Friend Class MainWindow
 		End Sub
 		Public Overrides Sub OnCompleted()
 			' The log is read from RichTextBox2 after MainWindow.OnCompleted has flushed the final
-			' timing line. Line feeds become CRLF. ASCIIEncoding.UTF8 is the shared UTF-8
-			' encoding, not ASCII.
-			Dim Stream As New Releasable(Of System.IO.Stream)(New MemoryStream(System.Text.ASCIIEncoding.UTF8.GetBytes(Replace(Me.MainWindow.RichTextBox2.Text, vbLf, vbCrLf))))
+			' timing line. Line feeds become CRLF.
+			Dim Stream As New Releasable(Of System.IO.Stream)(New MemoryStream(Encoding.UTF8.GetBytes(Replace(Me.MainWindow.RichTextBox2.Text, vbLf, vbCrLf))))
 			Dim StreamStreamable As New StreamStreamable(Stream)
 			Stream.Release()
 			Dim Entry As New LSPArchive.FileLSPEntry(Me.MainWindow.Archive, False, False, False, False, Now.ToUniversalTime, "Log.txt", StreamStreamable)
