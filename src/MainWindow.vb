@@ -101,7 +101,7 @@ Friend Class MainWindow
 		Me.Archive.Dispose()
 		Me.Archive = Nothing
 		For Each Task As Task In Me.Tasks
-			If GetType(IDisposable).IsAssignableFrom(Task.GetType) Then
+			If TypeOf Task Is IDisposable Then
 				DirectCast(Task, IDisposable).Dispose()
 			End If
 		Next Task
@@ -125,7 +125,7 @@ Friend Class MainWindow
 		' instead of as a package. Example: Create Install Profile adds only Files.xml, so the
 		' dialog offers "Files.xml.gz" with the filter "Gzipped XML File". The name must have an
 		' extension, because Substring(1) drops its dot.
-		If Me.Archive.Root.Entries.Count = 1 AndAlso GetType(LSPArchive.FileLSPEntry).IsAssignableFrom(Me.Archive.Root.Entries(0).GetType) Then
+		If Me.Archive.Root.Entries.Count = 1 AndAlso TypeOf Me.Archive.Root.Entries(0) Is LSPArchive.FileLSPEntry Then
 			Dim File As LSPArchive.FileLSPEntry = DirectCast(Me.Archive.Root.Entries(0), LSPArchive.FileLSPEntry)
 			Dim Extension As String = Path.GetExtension(File.Name)
 			Using SaveFileDialog As New SaveFileDialog
@@ -217,7 +217,7 @@ Friend Class MainWindow
 			' The icon is loaded lazily through this callback and only for files on disk. The cast
 			' holds because only PhysicalInstallScanner creates PhysicalFile.
 			KnownFile.Tag = New ProgressListBox.Item(Me.FormatPath(KnownFile.Path), 0, 0, Nothing, KnownFile, Sub(Item As ProgressListBox.Item)
-																												   If Item.Icon Is Nothing AndAlso GetType(PhysicalInstallScanner.PhysicalFile).IsAssignableFrom(KnownFile.FoundFile.File.GetType) Then
+																												   If Item.Icon Is Nothing AndAlso TypeOf KnownFile.FoundFile.File Is PhysicalInstallScanner.PhysicalFile Then
 																													   Item.Icon = MainWindow.GetLargeBitmap(DirectCast(Me.Scanner, PhysicalInstallScanner).FileSystem.GetPhysicalPath(KnownFile.Path, False, False))
 																												   End If
 																											   End Sub)
@@ -433,7 +433,7 @@ Friend Class MainWindow
 				If Entry Is Nothing Then
 					Entry = New LSPArchive.DirectoryLSPEntry(Me.Archive, False, Nothing, First)
 					Directory.Entries.Add(Entry)
-				ElseIf Not GetType(LSPArchive.DirectoryLSPEntry).IsAssignableFrom(Entry.GetType) Then
+				ElseIf Not TypeOf Entry Is LSPArchive.DirectoryLSPEntry Then
 					Exit Do
 				End If
 				Directory = DirectCast(Entry, LSPArchive.DirectoryLSPEntry)
@@ -442,7 +442,7 @@ Friend Class MainWindow
 		Loop
 		' The DirectCast to PhysicalFoundFile holds because both callers check for that type
 		' first.
-		Dim FileEntry As New LSPArchive.FileLSPEntry(Me.Archive, File.FoundFile.File.Hidden, File.FoundFile.File.ReadOnly, If(GetType(PhysicalInstallScanner.PhysicalFile).IsAssignableFrom(File.FoundFile.File.GetType), (DirectCast(File.FoundFile.File, PhysicalInstallScanner.PhysicalFile).FileInfo.Attributes And IO.FileAttributes.Compressed) <> 0, False), File.FoundFile.File.System, File.FoundFile.File.ModifiedDate, Remainder, DirectCast(File.FoundFile, PhysicalInstallScanner.PhysicalFoundFile).Streamable)
+		Dim FileEntry As New LSPArchive.FileLSPEntry(Me.Archive, File.FoundFile.File.Hidden, File.FoundFile.File.ReadOnly, If(TypeOf File.FoundFile.File Is PhysicalInstallScanner.PhysicalFile, (DirectCast(File.FoundFile.File, PhysicalInstallScanner.PhysicalFile).FileInfo.Attributes And IO.FileAttributes.Compressed) <> 0, False), File.FoundFile.File.System, File.FoundFile.File.ModifiedDate, Remainder, DirectCast(File.FoundFile, PhysicalInstallScanner.PhysicalFoundFile).Streamable)
 		Directory.Entries.Add(FileEntry)
 	End Sub
 	Public MustInherit Class File
@@ -1056,7 +1056,7 @@ Friend Class MainWindow
 						' A mismatched file is packaged and marked "*" in the log, as Label3
 						' explains, unless it is personal or comes from a profile rather than
 						' disk.
-						If Not IsPersonal AndAlso GetType(PhysicalInstallScanner.PhysicalFoundFile).IsAssignableFrom(File.FoundFile.GetType) Then
+						If Not IsPersonal AndAlso TypeOf File.FoundFile Is PhysicalInstallScanner.PhysicalFoundFile Then
 							Me.MainWindow.AddFileToArchive(File)
 							Me.MainWindow.Output("*Hash mismatch: " & Me.MainWindow.FormatPath(File.Path) & " (CRC32 = " & DalnoZo.Util.FormatHash(File.FoundFile.File.CRC32) & ", Size = " & File.FoundFile.File.Size & ")")
 						Else
@@ -1067,7 +1067,7 @@ Friend Class MainWindow
 				End If
 			End If
 			If File.FoundFile IsNot Nothing Then
-				If Not IsPersonal AndAlso GetType(PhysicalInstallScanner.PhysicalFoundFile).IsAssignableFrom(File.FoundFile.GetType) Then
+				If Not IsPersonal AndAlso TypeOf File.FoundFile Is PhysicalInstallScanner.PhysicalFoundFile Then
 					Me.MainWindow.AddFileToArchive(File)
 					Me.MainWindow.Output("*Unexpected: " & Me.MainWindow.FormatPath(File.Path) & " (" & GetFileDetails(File.FoundFile) & ")")
 				Else
