@@ -36,11 +36,11 @@ Friend Class MainWindow
 					' wider and taller, is invalidated; after that only the filled part changes.
 					If DirectCast(ProcessingFile.Tag, ProgressListBox.Item).ProgressMaximum = 0 Then
 						DirectCast(ProcessingFile.Tag, ProgressListBox.Item).ProgressMaximum = ProcessingFile.FoundFile.File.Size
-						FileRegion = Me.ListBox1.GetProgressBarRectangle(Me.ListBox1.GetItemRectangle(Me.ListBox1.Items.IndexOf(DirectCast(ProcessingFile.Tag, ProgressListBox.Item))))
+						FileRegion = Me.ListBox1.GetProgressBarRectangle(Me.ListBox1.GetItemRectangle(Me.ListBox1.Items.IndexOf(ProcessingFile.Tag)))
 						FileRegion.Width += 1
 						FileRegion.Height += 1
 					Else
-						FileRegion = Me.ListBox1.GetProgressBarValueRectangle(Me.ListBox1.GetProgressBarRectangle(Me.ListBox1.GetItemRectangle(Me.ListBox1.Items.IndexOf(DirectCast(ProcessingFile.Tag, ProgressListBox.Item)))))
+						FileRegion = Me.ListBox1.GetProgressBarValueRectangle(Me.ListBox1.GetProgressBarRectangle(Me.ListBox1.GetItemRectangle(Me.ListBox1.Items.IndexOf(ProcessingFile.Tag))))
 					End If
 					SyncLock ProcessingFile.FoundFile.ProcessedSizeLock
 						DirectCast(ProcessingFile.Tag, ProgressListBox.Item).ProgressValue = ProcessingFile.FoundFile.ProcessedSize
@@ -404,7 +404,6 @@ Friend Class MainWindow
 	End Sub
 
 	Public Shared Sub LoadInstallProfile(ByVal XML As XmlDocument, ByVal Callback As Action(Of String, InstallScanner.VirtualFile))
-		Dim Files As New List(Of File)
 		For Each FileNode As XmlNode In XML.SelectNodes("/Files/File")
 			' Profile paths are stored relative with backslashes and become "GamePath/..." with
 			' forward slashes, matching the keys FoundDirectory produces. Path, CRC32,

@@ -16,7 +16,7 @@ Class ProgressListBox
         Public Overrides Function ToString() As String
             Return Text
         End Function
-        Public Sub New(ByVal Text As String, ByVal ProgressValue As Integer, ByVal ProgressMaximum As Integer, ByVal Icon As Bitmap, ByVal Tag As Object, ByVal OnDraw As Action(Of Item))
+        Public Sub New(ByVal Text As String, ByVal ProgressValue As Long, ByVal ProgressMaximum As Long, ByVal Icon As Bitmap, ByVal Tag As Object, ByVal OnDraw As Action(Of Item))
             Me.Text = Text
             Me.ProgressValue = ProgressValue
             Me.ProgressMaximum = ProgressMaximum
